@@ -137,7 +137,9 @@ Module common_connection
     End Function
     Public Function readIniValue(ByVal iniPath As String, ByVal section As String, ByVal key As String) As String
         Dim r As Integer
-        Dim s As New System.Text.StringBuilder
+        ' Sized up front so the buffer is one piece: Mono copies the native result back into a
+        ' StringBuilder only when its text is held in one piece.
+        Dim s As New System.Text.StringBuilder(255)
         s.Append(Space(255))
         r = s.Capacity
         If (key.ToUpper = "PASSWORD") Then

@@ -56,7 +56,8 @@ Module modApplicationPropertyInit_dotNet
     ByVal section As String, _
     ByVal key As String) As String
         Dim i As Integer
-        Dim temp As New StringBuilder
+        ' Sized up front so the buffer is one piece, as in common_connection.readIniValue.
+        Dim temp As New StringBuilder(255)
         temp.Append(Space(255))
         i = temp.Capacity
         If (key.ToUpper = "PASSWORD") Then
