@@ -127,8 +127,7 @@ Partial Public Class frmMarginSetting
             Dim xmlString As XmlDocument
 
             dir = System.IO.Path.GetDirectoryName( _
-            System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase)
-            dir = dir.Replace("file:\", "")
+            System.Reflection.Assembly.GetExecutingAssembly().Location)
 
             pcValue = CStr(CON.GetValueFromTbl("Select mgl_value from med_grid_layoutAP", True, Nothing, 30))
             If pcValue <> "" Then

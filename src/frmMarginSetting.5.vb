@@ -44,7 +44,7 @@ Partial Public Class frmMarginSetting
                             e.SuppressKeyPress = True
                             Return
                         Else
-                            grditems.PerformAction(UltraGridAction.PrevRowFirstCell)
+                            grditems.PerformAction(UltraGridAction.BelowCell)
                         End If
                     ElseIf btnModifed.Text = "Show modified - F7" Then
 
@@ -63,7 +63,7 @@ Partial Public Class frmMarginSetting
                             e.SuppressKeyPress = True
                             Return
                         Else
-                            grditems.PerformAction(UltraGridAction.PrevRowFirstCell)
+                            grditems.PerformAction(UltraGridAction.BelowCell)
                         End If
                     End If
                 ElseIf cmbenter.SelectedIndex = 1 Then
@@ -590,7 +590,7 @@ Partial Public Class frmMarginSetting
                     colnum = grditems.ActiveCell.Column.Header.VisiblePosition + 1
                     If colnum = hshColVsPos.Count Then
                         colnum = 0
-                        If rownum <> grditems.Rows.Count - 1 Then
+                        If rownum = grditems.Rows.Count - 1 Then
                             rownum = rownum - 1
                         End If
                         rownum = rownum + 1

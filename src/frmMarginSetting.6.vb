@@ -318,7 +318,7 @@ Partial Public Class frmMarginSetting
                     Col2Focus = ""
                     ModWndw.Close()
                 End If
-            ElseIf ModWndw.Text = "Margin Setting - Selling Price > MRP" Then
+            ElseIf ModWndw.Text = "Margin Setting : Selling Price > MRP" Then
                 e.SuppressKeyPress = True
             End If
         Catch ex As Exception

@@ -30,13 +30,15 @@ Partial Public Class frmMarginSetting
                     Next
                 End If
             End While
-            ' Returning here, or on No at 57, happens before the inner Try, so the Finally block
-            ' at 195 does not run on these paths.
+            ' Returning here, or on No, happens before the inner Try, whose Finally block would
+            ' enable the controls again, so these paths enable them themselves.
             If ModifiedRowcount = 0 Then
                 MsgBox("Nothing to update!         ", MsgBoxStyle.Information, "Margin Settings")
+                EnableDisableControls()
                 Exit Sub
             End If
             If Windows.Forms.DialogResult.Yes <> MessageBox.Show(ModifiedRowcount & " cells has been modified." & vbCrLf & "Do you wish to save changes? ", "Margin Settings", MessageBoxButtons.YesNo, MessageBoxIcon.Question) Then
+                EnableDisableControls()
                 grditems.Focus()
                 Exit Sub
             End If

@@ -24,10 +24,8 @@ Partial Public Class frmMarginSetting
         Try
             If grditems.Rows.Count > 0 Then
                 Dim Filepath As String
-                ' CodeBase is a URI, so GetDirectoryName gives something like "file:\C:\App", and
-                ' the Replace below strips that prefix to leave "C:\App".
-                Filepath = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase)
-                Filepath = Filepath.Replace("file:\", "")
+                ' The program's own folder, e.g. "C:\App".
+                Filepath = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
                 ' The tick count makes each temporary file name unique, so no leftover file from
                 ' an earlier save is read back.
                 Dim LayoutName As String = "Layout" & Now.Ticks

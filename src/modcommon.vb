@@ -58,8 +58,7 @@ Module modcommon
     Public Sub WriteToEventLog(ByVal msg As String)
         Try
             Dim Filepath As String
-            Filepath = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase)
-            Filepath = Filepath.Replace("file:\", "")
+            Filepath = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
             ' Dir returns an empty string when the folder is missing.
             If Dir(Filepath & "\Log_Archive", FileAttribute.Directory) = "" Then
                 MkDir(Filepath & "\Log_Archive")
@@ -83,7 +82,7 @@ Module modcommon
             ' writing so that number is freed again.
             Dim intfilenum As Long = FreeFile()
             ' Append mode creates the file if it does not exist yet.
-            FileOpen(intfilenum, Filepath & "\Log_Archive" & "\logchk.txt", OpenMode.Append, OpenAccess.Default, OpenShare.Default, -1)
+            FileOpen(intfilenum, Filepath & "\logchk.txt", OpenMode.Append, OpenAccess.Default, OpenShare.Default, -1)
             ' Each message is written on its own line with a leading space.
             PrintLine(intfilenum, " " & msg)
             FileClose(intfilenum)

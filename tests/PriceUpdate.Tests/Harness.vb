@@ -66,6 +66,7 @@ Friend Module Harness
         modcommon.DBname = If(dbName, NewDatabase())
         Messages.Clear()
         Answers.Clear()
+        Answer()
         Dim frm As New frmMarginSetting
         frm.Show()
         Application.DoEvents()
@@ -133,7 +134,7 @@ Friend Module Harness
         Press(frm, Keys.Enter)
     End Sub
 
-    Private Sub Raise(ByVal target As Control, ByVal method As String, ByVal e As EventArgs)
+    Friend Sub Raise(ByVal target As Control, ByVal method As String, ByVal e As EventArgs)
         target.GetType().GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, {e.GetType()}, Nothing).Invoke(target, {e})
     End Sub
 

@@ -134,3 +134,42 @@ Public Class LoadAndSaveTests
         End Try
     End Sub
 End Class
+
+''' <summary>J10's ways out before saving, and its MRP window.</summary>
+Public Class SaveTests
+
+    <Fact>
+    Public Sub NothingToUpdateOrNoLeavesTheScreenUsable()
+        Dim frm As frmMarginSetting = OpenScreen()
+        Try
+            Press(frm, Keys.F6)
+            Assert.Equal("Nothing to update!", Messages.Single().Trim())
+            Assert.True(frm.grditems.Enabled AndAlso frm.btnUpdate.Enabled AndAlso frm.btnexit.Enabled)
+            Type(frm, "19")
+            Answer(DialogResult.No)
+            Press(frm, Keys.F6)
+            Assert.True(frm.grditems.Enabled AndAlso frm.btnUpdate.Enabled AndAlso frm.btnexit.Enabled)
+            Assert.Equal(0, CON.GetValueFromTbl("select count(*) from Med_Margin_log", True, Nothing, 30))
+        Finally
+            frm.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SellingPriceAboveMrpWindowSwallowsKeys()
+        Dim frm As frmMarginSetting = OpenScreen()
+        Try
+            Dim escape As New KeyEventArgs(Keys.Escape)
+            Answer(Sub(w As Form)
+                       Raise(w, "OnKeyDown", escape)
+                       w.Controls.OfType(Of Button)().Single(Function(b) b.Text = "Next").PerformClick()
+                   End Sub)
+            Dim rows As New DataTable
+            rows.Columns.Add("Name")
+            frm.SetSelPriceFromMRP(rows, rows.Copy())
+            Assert.True(escape.SuppressKeyPress)
+        Finally
+            frm.Dispose()
+        End Try
+    End Sub
+End Class
