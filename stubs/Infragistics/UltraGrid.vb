@@ -978,7 +978,9 @@ Namespace Infragistics.Win.UltraWinGrid
             MyBase.OnKeyPress(e)
             If e.Handled OrElse Char.IsControl(e.KeyChar) Then Return
             If m_editCell Is Nothing Then
-                If m_activeCell Is Nothing OrElse Not m_activeCell.CanEnterEditMode OrElse Not EnterEditMode() Then Return
+                ' Typing starts an edit by itself only in the filter row; a data cell is put in
+                ' edit mode by the program (PerformAction), so empty cells stay uneditable.
+                If m_activeCell Is Nothing OrElse Not m_activeCell.Row.IsFilterRow OrElse Not m_activeCell.CanEnterEditMode OrElse Not EnterEditMode() Then Return
                 m_edit.SelectionStart = 0
                 m_edit.SelectionLength = m_edit.TextLength
             End If
