@@ -19,8 +19,6 @@ Namespace Infragistics.Win.Misc
                 Return m_client
             End Get
         End Property
-        Public Property UseOsThemes As DefaultableBoolean
-        Public Property BorderStyle As UIElementBorderStyle
     End Class
 
     ''' <summary>A label that shows its Appearance's colours, bold font and horizontal alignment.</summary>
@@ -38,7 +36,6 @@ Namespace Infragistics.Win.Misc
             End Set
         End Property
         Public Property UseOsThemes As DefaultableBoolean
-        Public Property BorderStyleOuter As UIElementBorderStyle
 
         Private Sub m_app_Changed(ByVal sender As Object, ByVal e As EventArgs) Handles m_app.Changed
             ApplyAppearance()
@@ -54,26 +51,8 @@ Namespace Infragistics.Win.Misc
     ''' <summary>A push button.</summary>
     Public Class UltraButton
         Inherits Button
-        Private WithEvents m_app As New Appearance()
 
         Public Property ButtonStyle As UIElementButtonStyle
-        Public Property UseOsThemes As DefaultableBoolean
-        Public Property Appearance As Appearance
-            Get
-                Return m_app
-            End Get
-            Set(value As Appearance)
-                m_app = If(value, New Appearance())
-                ApplyAppearance()
-            End Set
-        End Property
-        Private Sub m_app_Changed(ByVal sender As Object, ByVal e As EventArgs) Handles m_app.Changed
-            ApplyAppearance()
-        End Sub
-        Private Sub ApplyAppearance()
-            If Not m_app.ForeColor.IsEmpty Then ForeColor = m_app.ForeColor
-            If Not m_app.BackColor.IsEmpty Then BackColor = m_app.BackColor
-        End Sub
     End Class
 
 End Namespace
@@ -83,7 +62,6 @@ Namespace Infragistics.Win.UltraWinEditors
     Public Enum NumericType
         [Integer] = 0
         [Double]
-        [Decimal]
     End Enum
 
     ''' <summary>An item of a value list: a data value shown as DisplayText.</summary>
@@ -110,22 +88,6 @@ Namespace Infragistics.Win.UltraWinEditors
             m_combo.Items.Add(item)
             Return item
         End Function
-        Public Function Add(ByVal dataValue As Object) As ValueListItem
-            Return Add(dataValue, If(dataValue Is Nothing, "", dataValue.ToString()))
-        End Function
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_combo.Items.Count
-            End Get
-        End Property
-        Default Public ReadOnly Property Item(ByVal index As Integer) As ValueListItem
-            Get
-                Return CType(m_combo.Items(index), ValueListItem)
-            End Get
-        End Property
-        Public Sub Clear()
-            m_combo.Items.Clear()
-        End Sub
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return m_combo.Items.GetEnumerator()
         End Function
@@ -157,19 +119,6 @@ Namespace Infragistics.Win.UltraWinEditors
             End Set
         End Property
         Public Property DisplayStyle As EmbeddableElementDisplayStyle
-        Public Property UseOsThemes As DefaultableBoolean
-        Public Property Value As Object
-            Get
-                Dim item As ValueListItem = TryCast(SelectedItem, ValueListItem)
-                Return If(item Is Nothing, Nothing, item.DataValue)
-            End Get
-            Set(value As Object)
-                For i As Integer = 0 To m_items.Count - 1
-                    If Object.Equals(m_items(i).DataValue, value) Then SelectedIndex = i : Return
-                Next
-                SelectedIndex = -1
-            End Set
-        End Property
         Protected Overrides Sub OnSelectedIndexChanged(ByVal e As EventArgs)
             MyBase.OnSelectedIndexChanged(e)
             RaiseEvent ValueChanged(Me, EventArgs.Empty)
@@ -192,18 +141,6 @@ Namespace Infragistics.Win.UltraWinEditors
         Public Property MaxValue As Object
         Public Property NumericType As NumericType
         Public Property PromptChar As Char = "_"c
-        Public Property UseOsThemes As DefaultableBoolean
-        Public Property DisplayStyle As EmbeddableElementDisplayStyle
-        Public Property Value As Object
-            Get
-                Dim d As Decimal
-                If Decimal.TryParse(Text, d) Then Return d
-                Return DBNull.Value
-            End Get
-            Set(value As Object)
-                Text = If(value Is Nothing OrElse IsDBNull(value), "", Convert.ToString(value))
-            End Set
-        End Property
 
         ''' <summary>True when the value lies within MinValue and MaxValue (those that are set).</summary>
         Friend Function InRange(ByVal value As Decimal) As Boolean
@@ -238,10 +175,7 @@ Namespace Infragistics.Win.UltraWinProgressBar
 
     Public Enum ProgressBarStyle
         [Default] = 0
-        Segmented
         Continuous
-        SegmentedPartial
-        Office2007Continuous
     End Enum
 
     ''' <summary>A progress bar; Value is kept within Minimum..Maximum.</summary>

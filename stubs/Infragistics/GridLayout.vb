@@ -11,8 +11,6 @@ Namespace Infragistics.Win.UltraWinGrid
         Public Property BandLabelAppearance As New Appearance()
         Public Property PromptAppearance As New Appearance()
         Public Property BorderStyle As UIElementBorderStyle
-        Public Property Hidden As Boolean = True
-        Public Property Prompt As String
     End Class
 
     Public Class EmptyRowSettings
@@ -35,8 +33,6 @@ Namespace Infragistics.Win.UltraWinGrid
 
         Friend Sub New(ByVal owner As UltraGridLayout)
             m_owner = owner
-        End Sub
-        Public Sub New()
         End Sub
 
         Private Sub Changed()
@@ -93,15 +89,11 @@ Namespace Infragistics.Win.UltraWinGrid
         Public Property RowAppearance As New Appearance()
         Public Property TemplateAddRowAppearance As New Appearance()
         Public Property HotTrackRowAppearance As New Appearance()
-        Public Property HotTrackCellAppearance As New Appearance()
         Public Property SelectedRowAppearance As New Appearance()
-        Public Property SelectedCellAppearance As New Appearance()
         Public Property FilterCellAppearance As New Appearance()
-        Public Property FilterRowAppearance As New Appearance()
         Public Property RowSelectorAppearance As New Appearance()
         Public Property RowSelectorHeaderAppearance As New Appearance()
         Public Property FilterRowSelectorAppearance As New Appearance()
-        Public Property RowAlternateAppearance As New Appearance()
         Public Property DragDropIndicatorSettings As New DragDropIndicatorSettings()
 
         Public Property BorderStyleCell As UIElementBorderStyle
@@ -109,25 +101,20 @@ Namespace Infragistics.Win.UltraWinGrid
         Public Property BorderStyleHeader As UIElementBorderStyle
         Public Property CellClickAction As CellClickAction
         Public Property CellPadding As Integer = -1
-        Public Property CellSpacing As Integer = -1
         Public Property HeaderClickAction As HeaderClickAction
         Public Property HeaderStyle As HeaderStyle
         Public Property WrapHeaderText As DefaultableBoolean
         Public Property ColumnAutoSizeMode As ColumnAutoSizeMode
         Public Property DefaultRowHeight As Integer = -1
         Public Property AllowDelete As DefaultableBoolean
-        Public Property AllowAddNew As Integer
-        Public Property AllowUpdate As DefaultableBoolean
         Public Property AllowColSwapping As AllowColSwapping
         Public Property AllowGroupBy As DefaultableBoolean
-        Public Property AllowColSizing As Integer
         Public Property SelectTypeRow As SelectType
         Public Property SelectTypeCol As SelectType
         Public Property SelectTypeCell As SelectType
         Public Property MultiCellSelectionMode As MultiCellSelectionMode
         Public Property ColumnSizingArea As ColumnSizingArea
         Public Property FixedCellSeparatorColor As Color
-        Public Property FixedHeaderIndicator As FixedHeaderIndicator
     End Class
 
     ''' <summary>The scroll region of columns (only one is used).</summary>
@@ -138,9 +125,6 @@ Namespace Infragistics.Win.UltraWinGrid
         End Sub
         ''' <summary>Scrolls horizontally so the column is shown.</summary>
         Public Sub ScrollColIntoView(ByVal column As UltraGridColumn)
-            m_grid.ScrollColumnIntoView(column)
-        End Sub
-        Public Sub ScrollColIntoView(ByVal column As UltraGridColumn, ByVal leftAlign As Boolean)
             m_grid.ScrollColumnIntoView(column)
         End Sub
     End Class
@@ -355,23 +339,16 @@ Namespace Infragistics.Win.UltraWinGrid
         Friend Sub New(ByVal layout As UltraGridLayout, ByVal index As Integer)
             m_layout = layout
             Me.Index = index
-            m_columns = New ColumnsCollection(Me)
+            m_columns = New ColumnsCollection()
             Override = New UltraGridOverride(layout)
         End Sub
 
         Public ReadOnly Property Index As Integer
-        Public Property Key As String = ""
         Public Property Override As UltraGridOverride
         Public Property ColHeaderLines As Integer = 1
-        Public Property Hidden As Boolean
         Public ReadOnly Property Columns As ColumnsCollection
             Get
                 Return m_columns
-            End Get
-        End Property
-        Public ReadOnly Property Layout As UltraGridLayout
-            Get
-                Return m_layout
             End Get
         End Property
         Friend ReadOnly Property Grid As UltraGrid
@@ -417,11 +394,9 @@ Namespace Infragistics.Win.UltraWinGrid
 
     Public Class ColumnsCollection
         Implements IEnumerable
-        Private ReadOnly m_band As UltraGridBand
         Friend ReadOnly Items As New List(Of UltraGridColumn)
 
-        Friend Sub New(ByVal band As UltraGridBand)
-            m_band = band
+        Friend Sub New()
         End Sub
         Friend Sub SetItems(ByVal cols As IEnumerable(Of UltraGridColumn))
             Items.Clear()
@@ -448,9 +423,6 @@ Namespace Infragistics.Win.UltraWinGrid
         Public Function Exists(ByVal key As String) As Boolean
             Return Items.Any(Function(c) String.Equals(c.Key, key, StringComparison.OrdinalIgnoreCase))
         End Function
-        Public Function IndexOf(ByVal key As String) As Integer
-            Return Items.FindIndex(Function(c) String.Equals(c.Key, key, StringComparison.OrdinalIgnoreCase))
-        End Function
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return Items.GetEnumerator()
         End Function
@@ -475,7 +447,6 @@ Namespace Infragistics.Win.UltraWinGrid
             m_hidden = False
             m_activation = Activation.AllowEdit
             ExcludeFromColumnChooser = ExcludeFromColumnChooser.Default
-            CellAppearance = New Appearance()
             m_header.ResetSettings()
         End Sub
 
@@ -492,9 +463,7 @@ Namespace Infragistics.Win.UltraWinGrid
                 Return m_header
             End Get
         End Property
-        Public Property CellAppearance As New Appearance()
         Public Property ExcludeFromColumnChooser As ExcludeFromColumnChooser
-        Public Property Format As String
         Public Property Hidden As Boolean
             Get
                 Return m_hidden
@@ -539,10 +508,6 @@ Namespace Infragistics.Win.UltraWinGrid
             End Get
         End Property
 
-        Public Sub PerformAutoResize()
-            m_band.Grid.AutoResizeViewColumns()
-        End Sub
-
         ''' <summary>The column's key.</summary>
         Public Overrides Function ToString() As String
             Return Key
@@ -572,15 +537,8 @@ Namespace Infragistics.Win.UltraWinGrid
             m_caption = Nothing
             m_fixed = False
             FixedHeaderIndicator = FixedHeaderIndicator.Default
-            Appearance = New Appearance()
         End Sub
 
-        Public ReadOnly Property Column As UltraGridColumn
-            Get
-                Return m_column
-            End Get
-        End Property
-        Public Property Appearance As New Appearance()
         Public Property FixedHeaderIndicator As FixedHeaderIndicator
         Public Property Caption As String
             Get

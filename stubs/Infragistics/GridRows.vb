@@ -38,11 +38,6 @@ Namespace Infragistics.Win.UltraWinGrid
                 Return Items(index)
             End Get
         End Property
-        Public ReadOnly Property Band As UltraGridBand
-            Get
-                Return m_grid.DisplayLayout.Bands(0)
-            End Get
-        End Property
         ''' <summary>The filter row (Index -1) whose cells hold the filter values.</summary>
         Public ReadOnly Property FilterRow As UltraGridFilterRow
             Get
@@ -60,20 +55,9 @@ Namespace Infragistics.Win.UltraWinGrid
                 Return Items.Where(Function(r) Not r.IsFilteredOut).Count()
             End Get
         End Property
-        Public ReadOnly Property FilteredInRowCount As Integer
-            Get
-                Return FilteredInNonGroupByRowCount
-            End Get
-        End Property
         ' The program indexes the result with Item(k), so it is a list.
         Public Function GetFilteredInNonGroupByRows() As List(Of UltraGridRow)
             Return Items.Where(Function(r) Not r.IsFilteredOut).ToList()
-        End Function
-        Public Function GetFilteredOutNonGroupByRows() As UltraGridRow()
-            Return Items.Where(Function(r) r.IsFilteredOut).ToArray()
-        End Function
-        Public Function GetAllNonGroupByRows() As UltraGridRow()
-            Return Items.ToArray()
         End Function
         Public Function GetEnumerator() As RowEnumerator
             Return New RowEnumerator(Items)
@@ -143,16 +127,6 @@ Namespace Infragistics.Win.UltraWinGrid
                 Return m_index
             End Get
         End Property
-        Public ReadOnly Property ListIndex As Integer
-            Get
-                Return Index
-            End Get
-        End Property
-        Public ReadOnly Property ListObject As Object
-            Get
-                Return m_dataRow
-            End Get
-        End Property
         Friend ReadOnly Property DataRow As DataRow
             Get
                 Return m_dataRow
@@ -179,9 +153,6 @@ Namespace Infragistics.Win.UltraWinGrid
                 Return m_cells
             End Get
         End Property
-        Friend Sub ResetCells()
-            m_cells = Nothing
-        End Sub
         Friend ReadOnly Property Grid As UltraGrid
             Get
                 Return m_grid
@@ -217,17 +188,6 @@ Namespace Infragistics.Win.UltraWinGrid
                 Return m_filteredOut
             End Get
         End Property
-        Public ReadOnly Property VisibleIndex As Integer
-            Get
-                Return m_grid.NavigationRows().IndexOf(Me)
-            End Get
-        End Property
-        Public Sub Activate()
-            m_grid.ActiveRow = Me
-        End Sub
-        Public Sub Refresh()
-            m_grid.InvalidateRow(Me)
-        End Sub
 
         Friend Overridable Function GetValue(ByVal col As UltraGridColumn) As Object
             If m_dataRow Is Nothing OrElse m_dataRow.RowState = DataRowState.Deleted OrElse m_dataRow.RowState = DataRowState.Detached Then Return DBNull.Value
@@ -363,11 +323,6 @@ Namespace Infragistics.Win.UltraWinGrid
                 Return m_column
             End Get
         End Property
-        Public ReadOnly Property Band As UltraGridBand
-            Get
-                Return m_column.Band
-            End Get
-        End Property
         Public Property Tag As Object
         ''' <summary>Set for a cell to edit through that control (an UltraNumericEditor gives an EditorWithMask).</summary>
         Public Property EditorComponent As Object
@@ -414,11 +369,6 @@ Namespace Infragistics.Win.UltraWinGrid
                 Return UltraGrid.FormatValue(Value)
             End Get
         End Property
-        Public ReadOnly Property OriginalValue As Object
-            Get
-                Return Value
-            End Get
-        End Property
 
         Public Property Selected As Boolean
             Get
@@ -431,17 +381,12 @@ Namespace Infragistics.Win.UltraWinGrid
         Public Sub Activate()
             m_row.Grid.ActiveCell = Me
         End Sub
-        Public ReadOnly Property IsActiveCell As Boolean
-            Get
-                Return m_row.Grid.ActiveCell Is Me
-            End Get
-        End Property
         Public ReadOnly Property IsInEditMode As Boolean
             Get
                 Return m_row.Grid.EditingCell Is Me
             End Get
         End Property
-        ''' <summary>False for cells of Activation.Disabled / NoEdit columns (filter cells can always be edited).</summary>
+        ''' <summary>False for cells of Activation.Disabled columns (filter cells can always be edited).</summary>
         Public ReadOnly Property CanEnterEditMode As Boolean
             Get
                 Return Activation = Activation.AllowEdit AndAlso Not m_column.Hidden AndAlso Not m_row.Hidden
@@ -458,22 +403,6 @@ Namespace Infragistics.Win.UltraWinGrid
                 ed.SelectionLength = 0
             End Set
         End Property
-        Public Property SelLength As Integer
-            Get
-                Return EditorResolved.SelectionLength
-            End Get
-            Set(value As Integer)
-                EditorResolved.SelectionLength = value
-            End Set
-        End Property
-        Public Property SelText As String
-            Get
-                Return EditorResolved.SelectedText
-            End Get
-            Set(value As String)
-                EditorResolved.SelectedText = value
-            End Set
-        End Property
 
         ''' <summary>The editor used for this cell; its selection members act on the edit text while the cell is in edit mode.</summary>
         Public ReadOnly Property EditorResolved As EmbeddableEditorBase
@@ -484,20 +413,11 @@ Namespace Infragistics.Win.UltraWinGrid
                 Return New EmbeddableEditorBase(box)
             End Get
         End Property
-        Public ReadOnly Property Editor As EmbeddableEditorBase
-            Get
-                Return EditorResolved
-            End Get
-        End Property
-        Public Sub Refresh()
-            m_row.Grid.InvalidateCell(Me)
-        End Sub
     End Class
 
-    ''' <summary>The selected rows, columns and cells.</summary>
+    ''' <summary>The selected cells.</summary>
     Public Class Selected
         Private ReadOnly m_cells As SelectedCellsCollection
-        Private ReadOnly m_rows As New SelectedRowsCollection()
 
         Friend Sub New(ByVal grid As UltraGrid)
             m_cells = New SelectedCellsCollection(grid)
@@ -505,11 +425,6 @@ Namespace Infragistics.Win.UltraWinGrid
         Public ReadOnly Property Cells As SelectedCellsCollection
             Get
                 Return m_cells
-            End Get
-        End Property
-        Public ReadOnly Property Rows As SelectedRowsCollection
-            Get
-                Return m_rows
             End Get
         End Property
     End Class
@@ -536,37 +451,10 @@ Namespace Infragistics.Win.UltraWinGrid
         Public Function Contains(ByVal cell As UltraGridCell) As Boolean
             Return Items.Contains(cell)
         End Function
-        Public Sub Add(ByVal cell As UltraGridCell)
-            If m_grid IsNot Nothing Then m_grid.SetCellSelected(cell, True) Else If Not Items.Contains(cell) Then Items.Add(cell)
-        End Sub
-        Public Sub Remove(ByVal cell As UltraGridCell)
-            If m_grid IsNot Nothing Then m_grid.SetCellSelected(cell, False) Else Items.Remove(cell)
-        End Sub
         ''' <summary>Unselects every cell.</summary>
         Public Sub Clear()
             Items.Clear()
             If m_grid IsNot Nothing Then m_grid.SyncSelectionToView()
-        End Sub
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Items.GetEnumerator()
-        End Function
-    End Class
-
-    Public Class SelectedRowsCollection
-        Implements IEnumerable
-        Friend ReadOnly Items As New List(Of UltraGridRow)
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Items.Count
-            End Get
-        End Property
-        Default Public ReadOnly Property Item(ByVal index As Integer) As UltraGridRow
-            Get
-                Return Items(index)
-            End Get
-        End Property
-        Public Sub Clear()
-            Items.Clear()
         End Sub
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return Items.GetEnumerator()

@@ -7,86 +7,34 @@ Namespace Infragistics.Win.UltraWinGrid
 
     Public Enum UltraGridAction
         AboveCell = 0
-        AboveRow
-        ActivateCell
         BelowCell
-        BelowRow
-        CloseDropdown
-        CollapseRow
-        CommitRow
-        Copy
-        Cut
-        DeactivateCell
-        DeleteCells
-        DeleteRows
         EnterEditMode
-        EnterEditModeAndDropdown
-        ExitEditMode
-        ExpandRow
-        FirstCellInBand
         FirstCellInGrid
         FirstCellInRow
-        FirstRowInBand
-        FirstRowInGrid
-        LastCellInBand
         LastCellInGrid
         LastCellInRow
-        LastRowInBand
-        LastRowInGrid
         NextCell
         NextCellByTab
-        NextCellInBand
-        NextRegion
-        NextRow
-        NextRowByTab
         PageDownCell
-        PageDownRow
         PageUpCell
-        PageUpRow
-        Paste
         PrevCell
         PrevCellByTab
-        PrevCellInBand
-        PrevRegion
-        PrevRow
-        PrevRowByTab
-        ''' <summary>Activates the first activatable cell of the previous visible row.</summary>
-        PrevRowFirstCell
-        ''' <summary>Activates the first activatable cell of the next visible row.</summary>
-        NextRowFirstCell
-        Redo
-        ToggleCellSel
-        ToggleCheckbox
-        ToggleDropdown
-        ToggleEditMode
-        ToggleRowSel
-        Undo
-        UndoCell
-        UndoRow
     End Enum
 
     Public Enum Activation
         AllowEdit = 0
-        ActivateOnly
-        NoEdit
         Disabled
     End Enum
     Public Enum ExcludeFromColumnChooser
         [Default] = 0
         [True]
-        [False]
     End Enum
     Public Enum FixedHeaderIndicator
         [Default] = 0
         Button
-        None
-        InSwapDropDown
     End Enum
     Public Enum PosChanged
         Moved = 0
-        Swapped
-        Sized
-        HiddenStateChanged
     End Enum
     Public Enum ColumnDisplayOrder
         [Default] = 0
@@ -95,16 +43,12 @@ Namespace Infragistics.Win.UltraWinGrid
     End Enum
     Public Enum Scrollbars
         [Default] = 0
-        None
-        Horizontal
         Vertical
         Both
-        Automatic
     End Enum
     Public Enum ScrollStyle
         [Default] = 0
         Immediate
-        Deferred
     End Enum
     Public Enum ScrollBounds
         [Default] = 0
@@ -114,42 +58,26 @@ Namespace Infragistics.Win.UltraWinGrid
     Public Enum EmptyRowStyle
         [Default] = 0
         AlignWithDataRows
-        ExtendFirstCell
-        ExtendRowSelector
-        HideRowSelector
-        PrefixWithEmptyCell
     End Enum
     Public Enum AutoFitStyle
         None = 0
-        ResizeAllColumns
         ExtendLastColumn
     End Enum
     Public Enum ColumnAutoSizeMode
         [Default] = 0
-        None
-        VisibleRows
-        SiblingRowsOnly
         AllRowsInBand
     End Enum
     Public Enum PerformAutoSizeType
         None = 0
         VisibleRows
-        AllRowsInBand
     End Enum
     Public Enum CellClickAction
         [Default] = 0
-        Edit
-        RowSelect
         CellSelect
-        EditAndSelectText
     End Enum
     Public Enum HeaderClickAction
         [Default] = 0
-        [Select]
-        SortSingle
         SortMulti
-        ExternalSortSingle
-        ExternalSortMulti
     End Enum
     Public Enum ViewStyle
         MultiBand = 0
@@ -157,65 +85,41 @@ Namespace Infragistics.Win.UltraWinGrid
     End Enum
     Public Enum ViewStyleBand
         Vertical = 0
-        Horizontal
         OutlookGroupBy
     End Enum
     Public Enum FilterUIType
         [Default] = 0
-        HeaderIcons
         FilterRow
     End Enum
     Public Enum AllowColMoving
         [Default] = 0
         NotAllowed
-        WithinBand
-        WithinGroup
     End Enum
     Public Enum AllowColSwapping
         [Default] = 0
-        NotAllowed
-        WithinBand
-        WithinGroup
     End Enum
     Public Enum RowSelectorHeaderStyle
         [Default] = 0
-        None
-        ExtendFirstColumn
-        SeparateElement
         ColumnChooserButton
         ColumnChooserButtonFixedSize
     End Enum
     Public Enum SelectType
         [Default] = 0
-        None
         [Single]
         Extended
-        SingleAutoDrag
-        ExtendedAutoDrag
     End Enum
     Public Enum MultiCellSelectionMode
         [Default] = 0
         Standard
-        Snaking
     End Enum
     Public Enum ColumnSizingArea
         [Default] = 0
-        HeadersOnly
-        CellsOnly
         EntireColumn
     End Enum
 
     ''' <summary>Arguments of AfterCellUpdate and the other single-cell events.</summary>
     Public Class CellEventArgs
         Inherits EventArgs
-        Public Sub New(ByVal cell As UltraGridCell)
-            Me.Cell = cell
-        End Sub
-        Public ReadOnly Property Cell As UltraGridCell
-    End Class
-
-    Public Class CancelableCellEventArgs
-        Inherits System.ComponentModel.CancelEventArgs
         Public Sub New(ByVal cell As UltraGridCell)
             Me.Cell = cell
         End Sub
@@ -253,22 +157,10 @@ Namespace Infragistics.Win.UltraWinGrid
 
     Public Class AfterColPosChangedEventArgs
         Inherits EventArgs
-        Public Sub New(ByVal posChanged As PosChanged, ByVal headers As ColumnHeader())
-            Me.PosChanged = posChanged
-            Me.ColumnHeaders = headers
-        End Sub
-        Public ReadOnly Property PosChanged As PosChanged
-        Public ReadOnly Property ColumnHeaders As ColumnHeader()
     End Class
 
     Public Class AfterRowFilterChangedEventArgs
         Inherits EventArgs
-        Public Sub New(ByVal column As UltraGridColumn, ByVal rows As RowsCollection)
-            Me.Column = column
-            Me.Rows = rows
-        End Sub
-        Public ReadOnly Property Column As UltraGridColumn
-        Public ReadOnly Property Rows As RowsCollection
     End Class
 
     Public Class BeforeSelectChangeEventArgs

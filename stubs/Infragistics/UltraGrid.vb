@@ -104,13 +104,6 @@ Namespace Infragistics.Win.UltraWinGrid
             End Get
         End Property
         Public Property UseOsThemes As DefaultableBoolean
-        Public Property UseAppStyling As Boolean = True
-        ''' <summary>The DataGridView that shows the grid (row 0 is the filter row, data row i is view row i + 1).</summary>
-        Public ReadOnly Property InnerGrid As DataGridView
-            Get
-                Return m_view
-            End Get
-        End Property
         ''' <summary>The text box used while a cell is in edit mode.</summary>
         Public ReadOnly Property EditBoxControl As TextBox
             Get
@@ -212,7 +205,6 @@ Namespace Infragistics.Win.UltraWinGrid
                 For Each dc As DataColumn In table.Columns
                     cols.Add(New UltraGridColumn(band, dc.ColumnName, cols.Count, dc.DataType))
                 Next
-                If table.TableName <> "" Then band.Key = table.TableName
             End If
             band.SetColumns(cols)
             m_rows.Reset(dataRows)
@@ -632,7 +624,7 @@ Namespace Infragistics.Win.UltraWinGrid
             RaiseEvent AfterCellUpdate(Me, New CellEventArgs(cell))
             If cell.Row.IsFilterRow Then
                 ApplyFilters()
-                RaiseEvent AfterRowFilterChanged(Me, New AfterRowFilterChangedEventArgs(cell.Column, m_rows))
+                RaiseEvent AfterRowFilterChanged(Me, New AfterRowFilterChangedEventArgs())
             End If
             Return True
         End Function
@@ -850,13 +842,6 @@ Namespace Infragistics.Win.UltraWinGrid
             Return Nothing
         End Function
 
-        Private Function OffsetRow(ByVal offset As Integer) As UltraGridRow
-            Dim rows = NavigationRows()
-            Dim ri As Integer = rows.IndexOf(ActiveRow)
-            If ri < 0 OrElse ri + offset < 0 OrElse ri + offset >= rows.Count Then Return Nothing
-            Return rows(ri + offset)
-        End Function
-
         Private Function PageRows() As Integer
             Return Math.Max(1, m_view.DisplayedRowCount(False) - 1)
         End Function
@@ -865,36 +850,28 @@ Namespace Infragistics.Win.UltraWinGrid
         Private Function TargetOf(ByVal action As UltraGridAction) As UltraGridCell
             Dim rows As List(Of UltraGridRow)
             Select Case action
-                Case UltraGridAction.NextCell, UltraGridAction.NextCellByTab, UltraGridAction.NextCellInBand
+                Case UltraGridAction.NextCell, UltraGridAction.NextCellByTab
                     Return StepCell(1)
-                Case UltraGridAction.PrevCell, UltraGridAction.PrevCellByTab, UltraGridAction.PrevCellInBand
+                Case UltraGridAction.PrevCell, UltraGridAction.PrevCellByTab
                     Return StepCell(-1)
                 Case UltraGridAction.BelowCell
                     Return If(VerticalCell(1, 1), StepCell(1))
                 Case UltraGridAction.AboveCell
                     Return VerticalCell(-1, 1)
-                Case UltraGridAction.BelowRow, UltraGridAction.NextRow, UltraGridAction.NextRowByTab
-                    Return If(m_activeCell Is Nothing, RowEdgeCell(OffsetRow(1), True), VerticalCell(1, 1))
-                Case UltraGridAction.AboveRow, UltraGridAction.PrevRow, UltraGridAction.PrevRowByTab
-                    Return If(m_activeCell Is Nothing, RowEdgeCell(OffsetRow(-1), True), VerticalCell(-1, 1))
-                Case UltraGridAction.PageDownCell, UltraGridAction.PageDownRow
+                Case UltraGridAction.PageDownCell
                     Return VerticalCell(1, PageRows())
-                Case UltraGridAction.PageUpCell, UltraGridAction.PageUpRow
+                Case UltraGridAction.PageUpCell
                     Return VerticalCell(-1, PageRows())
-                Case UltraGridAction.PrevRowFirstCell
-                    Return RowEdgeCell(OffsetRow(-1), True)
-                Case UltraGridAction.NextRowFirstCell
-                    Return RowEdgeCell(OffsetRow(1), True)
-                Case UltraGridAction.FirstCellInRow, UltraGridAction.ActivateCell
+                Case UltraGridAction.FirstCellInRow
                     Return RowEdgeCell(ActiveRow, True)
                 Case UltraGridAction.LastCellInRow
                     Return RowEdgeCell(ActiveRow, False)
-                Case UltraGridAction.FirstCellInBand, UltraGridAction.FirstCellInGrid, UltraGridAction.FirstRowInBand, UltraGridAction.FirstRowInGrid
+                Case UltraGridAction.FirstCellInGrid
                     rows = NavigationRows().Where(Function(r) Not r.IsFilterRow).ToList()
                     Return If(rows.Count = 0, Nothing, RowEdgeCell(rows(0), True))
-                Case UltraGridAction.LastCellInBand, UltraGridAction.LastCellInGrid, UltraGridAction.LastRowInBand, UltraGridAction.LastRowInGrid
+                Case UltraGridAction.LastCellInGrid
                     rows = NavigationRows().Where(Function(r) Not r.IsFilterRow).ToList()
-                    Return If(rows.Count = 0, Nothing, RowEdgeCell(rows(rows.Count - 1), action = UltraGridAction.LastRowInBand OrElse action = UltraGridAction.LastRowInGrid))
+                    Return If(rows.Count = 0, Nothing, RowEdgeCell(rows(rows.Count - 1), False))
             End Select
             Return Nothing
         End Function
@@ -906,23 +883,8 @@ Namespace Infragistics.Win.UltraWinGrid
         ''' <summary>Simulates a user action. Moves end the current edit first (and fail when it cannot be committed).</summary>
         Public Function PerformAction(ByVal actionCode As UltraGridAction, ByVal shift As Boolean, ByVal control As Boolean) As Boolean
             Select Case actionCode
-                Case UltraGridAction.EnterEditMode, UltraGridAction.EnterEditModeAndDropdown
+                Case UltraGridAction.EnterEditMode
                     Return EnterEditMode()
-                Case UltraGridAction.ExitEditMode, UltraGridAction.CommitRow
-                    Return CommitEdit()
-                Case UltraGridAction.ToggleEditMode
-                    If m_editCell IsNot Nothing Then Return CommitEdit()
-                    Return EnterEditMode()
-                Case UltraGridAction.UndoCell, UltraGridAction.Undo
-                    If m_editCell Is Nothing Then Return False
-                    CancelEdit() : Return True
-                Case UltraGridAction.DeactivateCell
-                    Return ActivateCell(Nothing, True)
-                Case UltraGridAction.ToggleCellSel
-                    If m_activeCell Is Nothing Then Return False
-                    Dim sel As New List(Of UltraGridCell)(m_selected.Cells.Items)
-                    If Not sel.Remove(m_activeCell) Then sel.Add(m_activeCell)
-                    Return ChangeSelectionByUser(sel)
             End Select
             If m_editCell IsNot Nothing AndAlso Not CommitEdit() Then Return False
             Dim target As UltraGridCell = TargetOf(actionCode)
@@ -1109,7 +1071,7 @@ Namespace Infragistics.Win.UltraWinGrid
             End If
             band.MoveColumn(column, newVisiblePosition)
             SyncColumnsToView()
-            RaiseEvent AfterColPosChanged(Me, New AfterColPosChangedEventArgs(PosChanged.Moved, {column.Header}))
+            RaiseEvent AfterColPosChanged(Me, New AfterColPosChangedEventArgs())
             Return True
         End Function
 

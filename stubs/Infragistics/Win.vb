@@ -12,71 +12,35 @@ Namespace Infragistics.Win
     Public Enum UIElementBorderStyle
         [Default] = 0
         None
-        NotSet
         Dotted
-        Dashed
         Solid
-        Inset
-        Raised
-        InsetSoft
-        RaisedSoft
-        Rounded1
-        Rounded1Etched
-        Rounded3
         Rounded4
-        Rounded4Thick
-        TwoColor
-        WindowsVista
     End Enum
 
     Public Enum GradientStyle
         [Default] = 0
-        None
         Vertical
         Horizontal
-        BackwardDiagonal
-        ForwardDiagonal
-        Elliptical
-        Rectangular
-        Circular
-        VerticalBump
-        HorizontalBump
-        GlassTop20
-        GlassTop37
-        GlassTop50
     End Enum
 
     Public Enum GradientAlignment
         [Default] = 0
         Element
-        Form
-        Client
-        Container
     End Enum
 
     Public Enum TextTrimming
         [Default] = 0
-        None
-        Character
-        Word
         EllipsisCharacter
-        EllipsisWord
-        EllipsisPath
     End Enum
 
     Public Enum HeaderStyle
         [Default] = 0
-        Standard
         WindowsXPCommand
-        XPThemed
-        WindowsVista
     End Enum
 
     Public Enum Alpha
         [Default] = 0
-        Opaque
         Transparent
-        UseAlphaLevel
     End Enum
 
     Public Enum HAlign
@@ -86,56 +50,19 @@ Namespace Infragistics.Win
         Right
     End Enum
 
-    Public Enum VAlign
-        [Default] = 0
-        Top
-        Middle
-        Bottom
-    End Enum
-
     Public Enum DropDownStyle
         [Default] = 0
-        DropDown
         DropDownList
     End Enum
 
     Public Enum EmbeddableElementDisplayStyle
         [Default] = 0
-        Standard
-        Office2000
-        OfficeXP
-        Office2003
-        VisualStudio2005
-        Office2007
-        WindowsVista
-        ScenicRibbon
-        Office2010
-        Office2013
+        WindowsVista = 7
     End Enum
 
     Public Enum UIElementButtonStyle
         [Default] = 0
-        Button
-        Button3D
-        Flat
-        Borderless
-        Popup
-        PopupBorderless
-        PopupSoft
-        PopupSoftBorderless
-        Button3DOldStyle
-        OfficeXPToolbarButton
-        Office2003ToolbarButton
-        VisualStudio2005Button
-        Office2007RibbonButton
-        WindowsVistaButton
-        Office2007ScrollbarButton
-        ButtonSoft
-        ButtonSoftExtended
-        WindowsVistaToolbarButton
-        ScenicRibbonButton
-        Office2010Button
-        Office2013Button
+        Office2010Button = 20
     End Enum
 
     ''' <summary>Font settings of an appearance; unset values are Default / Nothing / 0.</summary>
@@ -232,17 +159,8 @@ Namespace Infragistics.Win
         Private m_borderAlpha As Alpha
         Private m_trim As TextTrimming
         Private m_hAlign As HAlign
-        Private m_vAlign As VAlign
         Private WithEvents m_font As FontData
         Friend Event Changed As EventHandler
-
-        Public Sub New()
-        End Sub
-        Public Sub New(ByVal key As String)
-            Me.Key = key
-        End Sub
-
-        Public Property Key As String
 
         Private Sub Touch()
             RaiseEvent Changed(Me, EventArgs.Empty)
@@ -323,14 +241,6 @@ Namespace Infragistics.Win
                 m_hAlign = value : Touch()
             End Set
         End Property
-        Public Property TextVAlign As VAlign
-            Get
-                Return m_vAlign
-            End Get
-            Set(value As VAlign)
-                m_vAlign = value : Touch()
-            End Set
-        End Property
         ''' <summary>TextHAlign by name ("Left", "Center", "Right", "Default").</summary>
         Public Property TextHAlignAsString As String
             Get
@@ -352,14 +262,6 @@ Namespace Infragistics.Win
                 Return m_font IsNot Nothing
             End Get
         End Property
-
-        Public Sub Reset()
-            m_fore = Color.Empty : m_back = Color.Empty : m_back2 = Color.Empty : m_border = Color.Empty
-            m_gradient = GradientStyle.Default : m_gradAlign = GradientAlignment.Default : m_borderAlpha = Alpha.Default
-            m_trim = TextTrimming.Default : m_hAlign = HAlign.Default : m_vAlign = VAlign.Default
-            m_font = Nothing
-            Touch()
-        End Sub
 
         ''' <summary>ContentAlignment for a label, from TextHAlign (Default gives the fallback).</summary>
         Friend Function Alignment(ByVal fallback As ContentAlignment) As ContentAlignment
@@ -393,11 +295,6 @@ Namespace Infragistics.Win
         Public Overridable ReadOnly Property SupportsSelectableText As Boolean
             Get
                 Return True
-            End Get
-        End Property
-        Public ReadOnly Property IsInEditMode As Boolean
-            Get
-                Return Box IsNot Nothing
             End Get
         End Property
         Public ReadOnly Property CurrentEditText As String
