@@ -38,6 +38,9 @@ Public Class EditTests
             Press(frm, Keys.F2)
             Assert.True(margin.IsInEditMode)
             Press(frm, Keys.Escape)
+            Press(frm, Keys.Back)
+            Assert.True(margin.IsInEditMode)
+            Press(frm, Keys.Escape)
             frm.grditems.ActiveCell = margin
             ' Delete empties the editor; ending the edit with nothing in it is refused.
             Press(frm, Keys.Delete)
