@@ -67,16 +67,19 @@ Namespace Infragistics.Win.UltraWinGrid
         End Function
     End Class
 
-    Public Class RowEnumerator
+    ''' <summary>Walks a collection by index: the rows' and the cells' enumerators.</summary>
+    Public Class IndexEnumerator(Of T)
         Implements IEnumerator
-        Private ReadOnly m_items As List(Of UltraGridRow)
+        Private ReadOnly m_count As Func(Of Integer)
+        Private ReadOnly m_item As Func(Of Integer, T)
         Private m_pos As Integer = -1
-        Friend Sub New(ByVal items As List(Of UltraGridRow))
-            m_items = items
+        Friend Sub New(ByVal count As Func(Of Integer), ByVal item As Func(Of Integer, T))
+            m_count = count
+            m_item = item
         End Sub
-        Public ReadOnly Property Current As UltraGridRow
+        Public ReadOnly Property Current As T
             Get
-                Return m_items(m_pos)
+                Return m_item(m_pos)
             End Get
         End Property
         Private ReadOnly Property Current1 As Object Implements IEnumerator.Current
@@ -86,10 +89,17 @@ Namespace Infragistics.Win.UltraWinGrid
         End Property
         Public Function MoveNext() As Boolean Implements IEnumerator.MoveNext
             m_pos += 1
-            Return m_pos < m_items.Count
+            Return m_pos < m_count()
         End Function
         Public Sub Reset() Implements IEnumerator.Reset
             m_pos = -1
+        End Sub
+    End Class
+
+    Public Class RowEnumerator
+        Inherits IndexEnumerator(Of UltraGridRow)
+        Friend Sub New(ByVal items As List(Of UltraGridRow))
+            MyBase.New(Function() items.Count, Function(i) items(i))
         End Sub
     End Class
 
@@ -278,28 +288,9 @@ Namespace Infragistics.Win.UltraWinGrid
     End Class
 
     Public Class CellEnumerator
-        Implements IEnumerator
-        Private ReadOnly m_cells As CellsCollection
-        Private m_pos As Integer = -1
+        Inherits IndexEnumerator(Of UltraGridCell)
         Friend Sub New(ByVal cells As CellsCollection)
-            m_cells = cells
-        End Sub
-        Public ReadOnly Property Current As UltraGridCell
-            Get
-                Return m_cells(m_pos)
-            End Get
-        End Property
-        Private ReadOnly Property Current1 As Object Implements IEnumerator.Current
-            Get
-                Return Current
-            End Get
-        End Property
-        Public Function MoveNext() As Boolean Implements IEnumerator.MoveNext
-            m_pos += 1
-            Return m_pos < m_cells.Count
-        End Function
-        Public Sub Reset() Implements IEnumerator.Reset
-            m_pos = -1
+            MyBase.New(Function() cells.Count, Function(i) cells(i))
         End Sub
     End Class
 

@@ -247,12 +247,9 @@ Public Class TdsSession
                 Done(If(i < results.Count - 1, 1, 0), r.Count, r.Count >= 0, r.Columns IsNot Nothing)
             Next
             If results.Count = 0 Then Done(0, 0, False)
-        Catch ex As SqlError
-            ErrorToken(ex.Number, ex.Message, ex.Proc)
-            Done(2, 0, False)
         Catch ex As Exception
             Dim e As SqlError = SqlError.FromException(ex)
-            ErrorToken(e.Number, e.Message, "")
+            ErrorToken(e.Number, e.Message, e.Proc)
             Done(2, 0, False)
         End Try
     End Sub
@@ -276,12 +273,9 @@ Public Class TdsSession
                     ' TM_SAVE_XACT and others: accepted without effect
             End Select
             Done(0, 0, False)
-        Catch ex As SqlError
-            ErrorToken(ex.Number, ex.Message, "")
-            Done(2, 0, False)
         Catch ex As Exception
             Dim e As SqlError = SqlError.FromException(ex)
-            ErrorToken(e.Number, e.Message, "")
+            ErrorToken(e.Number, e.Message, e.Proc)
             Done(2, 0, False)
         End Try
     End Sub

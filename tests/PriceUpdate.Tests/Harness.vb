@@ -148,11 +148,6 @@ Friend Module Harness
         End Using
     End Function
 
-    ''' <summary>A dialog's control by name.</summary>
-    Friend Function Find(ByVal f As Form, ByVal name As String) As Control
-        Return f.Controls(name)
-    End Function
-
     Friend Function Cell(ByVal frm As frmMarginSetting, ByVal row As Integer, ByVal col As Integer) As UltraGridCell
         Return frm.grditems.Rows(row).Cells(col)
     End Function
