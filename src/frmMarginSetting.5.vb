@@ -584,12 +584,12 @@ Partial Public Class frmMarginSetting
                     colLimit = 3
                     colIncr = -1
                 ElseIf e.KeyCode = Keys.N Then
-                    ' Ctrl+N steps forward, and past the last position it restarts at 0 on the
+                    ' Ctrl+N steps forward, and past the last position it restarts at 3 on the
                     ' next row. On the last row the two row changes cancel out, so it stays there.
                     ' For example, with 10 rows, row 4 wraps to row 5 and row 9 stays at row 9.
                     colnum = grditems.ActiveCell.Column.Header.VisiblePosition + 1
                     If colnum = hshColVsPos.Count Then
-                        colnum = 0
+                        colnum = 3
                         If rownum = grditems.Rows.Count - 1 Then
                             rownum = rownum - 1
                         End If

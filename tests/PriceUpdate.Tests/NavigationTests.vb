@@ -32,10 +32,11 @@ Public Class NavigationTests
             frm.grditems.ActiveCell = Cell(frm, 1, 4)
             Press(frm, Keys.Control Or Keys.N)
             Assert.Same(Cell(frm, 2, 4), frm.grditems.ActiveCell)
-            ' From the last position Ctrl+N goes on to the next row, and on the last row stays in it.
+            ' From the last position Ctrl+N goes on to the next row's first filled margin, and on
+            ' the last row stays in it.
             frm.grditems.ActiveCell = Cell(frm, 0, lastCol)
             Press(frm, Keys.Control Or Keys.N)
-            Assert.Equal(1, frm.grditems.ActiveCell.Row.Index)
+            Assert.Same(Cell(frm, 1, 3), frm.grditems.ActiveCell)
             frm.grditems.ActiveCell = Cell(frm, last, lastCol)
             Press(frm, Keys.Control Or Keys.N)
             Assert.Equal(last, frm.grditems.ActiveCell.Row.Index)
