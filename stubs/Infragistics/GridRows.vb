@@ -442,10 +442,9 @@ Namespace Infragistics.Win.UltraWinGrid
         Public Function Contains(ByVal cell As UltraGridCell) As Boolean
             Return Items.Contains(cell)
         End Function
-        ''' <summary>Unselects every cell.</summary>
+        ''' <summary>Unselects every cell, through the grid's BeforeSelectChange.</summary>
         Public Sub Clear()
-            Items.Clear()
-            If m_grid IsNot Nothing Then m_grid.SyncSelectionToView()
+            If m_grid IsNot Nothing Then m_grid.ChangeSelection(New List(Of UltraGridCell)) Else Items.Clear()
         End Sub
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return Items.GetEnumerator()

@@ -507,14 +507,16 @@ Namespace Infragistics.Win.UltraWinGrid
             End Try
         End Sub
 
+        ''' <summary>A cell's Selected set in code: the selection it would make goes through BeforeSelectChange.</summary>
         Friend Sub SetCellSelected(ByVal cell As UltraGridCell, ByVal value As Boolean)
-            If value AndAlso Not m_selected.Cells.Items.Contains(cell) Then m_selected.Cells.Items.Add(cell)
-            If Not value Then m_selected.Cells.Items.Remove(cell)
-            SyncSelectionToView()
+            Dim cells As New List(Of UltraGridCell)(m_selected.Cells.Items)
+            If value AndAlso Not cells.Contains(cell) Then cells.Add(cell)
+            If Not value Then cells.Remove(cell)
+            ChangeSelection(cells)
         End Sub
 
-        ''' <summary>A selection change made by the user: BeforeSelectChange may cancel it.</summary>
-        Private Function ChangeSelectionByUser(ByVal cells As List(Of UltraGridCell)) As Boolean
+        ''' <summary>A selection change, by the user or in code: BeforeSelectChange may cancel it.</summary>
+        Friend Function ChangeSelection(ByVal cells As List(Of UltraGridCell)) As Boolean
             If cells.Count = m_selected.Cells.Count AndAlso cells.All(Function(c) m_selected.Cells.Items.Contains(c)) Then Return True
             Dim proposal As New Selected(Nothing)
             proposal.Cells.Items.AddRange(cells)
@@ -570,7 +572,7 @@ Namespace Infragistics.Win.UltraWinGrid
                 If mc IsNot Nothing Then cells.Add(mc)
             Next
             cells.Sort(Function(a, b) If(a.Row.Index <> b.Row.Index, a.Row.Index.CompareTo(b.Row.Index), a.Column.Header.VisiblePosition.CompareTo(b.Column.Header.VisiblePosition)))
-            ChangeSelectionByUser(cells)
+            ChangeSelection(cells)
         End Sub
 
         Private Sub View_CellDoubleClick(ByVal sender As Object, ByVal e As DataGridViewCellEventArgs)
@@ -910,10 +912,10 @@ Namespace Infragistics.Win.UltraWinGrid
                     Next
                 End If
                 m_anchor = anchor
-                ChangeSelectionByUser(cells)
+                ChangeSelection(cells)
             Else
                 m_anchor = target
-                ChangeSelectionByUser(New List(Of UltraGridCell) From {target})
+                ChangeSelection(New List(Of UltraGridCell) From {target})
             End If
             Return True
         End Function

@@ -27,6 +27,13 @@ Public Class GridJobsTests
             Next
             Assert.Equal(Color.Blue, Cell(frm, 4, 5).Appearance.ForeColor)
             Assert.Equal("Total Cells Modified = 6", frm.lblCellCnt.Text)
+            ' Ctrl+N keeps the selection in one column, so Ctrl+V then writes the active cell alone.
+            grid.ActiveCell = Cell(frm, 6, 3)
+            Press(frm, Keys.Control Or Keys.N)
+            Press(frm, Keys.Control Or Keys.N)
+            Press(frm, Keys.Control Or Keys.C)
+            Press(frm, Keys.Control Or Keys.V)
+            Assert.Equal({18D, 21D, 12D}, {CDec(Cell(frm, 3, 5).Value), CDec(Cell(frm, 7, 4).Value), CDec(Cell(frm, 8, 4).Value)})
             Assert.Empty(Messages)
         Finally
             frm.Dispose()
