@@ -121,10 +121,10 @@ Public Module Procedures
         Next
     End Sub
 
-    ''' <summary>MarginUpdate: kind 0 sets the base margin, kind 1 the colourant margin ('' company = any).</summary>
+    ''' <summary>MarginUpdate: kind 0 sets the base margin, kind 1 the colourant margin ('' company = any but item code 1).</summary>
     Private Sub MarginUpdate(e As SqlEngine, company As String, product As String, base As String, marginCol As String, margin As Decimal, kind As Decimal)
         Dim where As String = "WHERE c2.mcd_cat_name = @p0 COLLATE NOCASE AND c4.mcd_cat_name = @p1 COLLATE NOCASE AND c3.mcd_cat_name = @p2 COLLATE NOCASE"
-        If kind = 0 OrElse company <> "" Then where &= " AND c6.mcd_cat_name = @p3 COLLATE NOCASE"
+        where &= If(kind = 0 OrElse company <> "", " AND c6.mcd_cat_name = @p3 COLLATE NOCASE", " AND h.mih_item_code >= 2")
         For Each shade In {False, True}
             For Each r In Rows(e, shade, where, product, base, marginCol, company)
                 If kind = 0 Then SetRow(e, shade, r, margin, CDec(r(5))) Else SetRow(e, shade, r, CDec(r(4)), margin)

@@ -78,6 +78,7 @@ Public Class ScreenJobsTests
             Assert.Equal("Margin Setting : Selling Price > MRP", resetTitle)
             Assert.True(CInt(CON.GetValueFromTbl("select count(*) from med_item_hdr where mih_color_margin = 40", True, Nothing, 30)) > 0)
             Assert.True(CInt(CON.GetValueFromTbl("select count(*) from med_shade_card where msc_color_margin = 40", True, Nothing, 30)) > 0)
+            Assert.Equal(0D, CDec(CON.GetValueFromTbl("select mih_color_margin from med_item_hdr where mih_item_code = 1", True, Nothing, 30)))
             Assert.Equal(0, CON.GetValueFromTbl("select count(*) from med_item_hdr where mih_mrp > mih_max_rate", True, Nothing, 30))
             Assert.Equal(0, CON.GetValueFromTbl("select count(*) from med_shade_card where msc_mrp > msc_max_rate", True, Nothing, 30))
         Finally
