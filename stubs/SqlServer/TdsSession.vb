@@ -248,9 +248,7 @@ Public Class TdsSession
             Next
             If results.Count = 0 Then Done(0, 0, False)
         Catch ex As Exception
-            Dim e As SqlError = SqlError.FromException(ex)
-            ErrorToken(e.Number, e.Message, e.Proc)
-            Done(2, 0, False)
+            Failed(ex)
         End Try
     End Sub
 
@@ -274,10 +272,15 @@ Public Class TdsSession
             End Select
             Done(0, 0, False)
         Catch ex As Exception
-            Dim e As SqlError = SqlError.FromException(ex)
-            ErrorToken(e.Number, e.Message, e.Proc)
-            Done(2, 0, False)
+            Failed(ex)
         End Try
+    End Sub
+
+    ''' <summary>Answers a failed request: its ERROR token, then DONE with the error bit.</summary>
+    Private Sub Failed(ex As Exception)
+        Dim e As SqlError = SqlError.FromException(ex)
+        ErrorToken(e.Number, e.Message, e.Proc)
+        Done(2, 0, False)
     End Sub
 
     Private Sub BeginTx()
