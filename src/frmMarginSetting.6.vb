@@ -92,10 +92,9 @@ Partial Public Class frmMarginSetting
                             ProgBar.Value = ProgBar.Step 'init value when minimum and step is used
                             Me.Cursor = Cursors.WaitCursor
                             ' Every statement below shares this one transaction, and nothing is
-                            ' kept until Commit. Failures inside the two per-item loops are only
-                            ' logged, so those items are skipped while the rest still commit. Any
-                            ' other exception rolls back all of it, including the header margin
-                            ' update.
+                            ' kept until Commit. A failure inside the two per-item loops is logged
+                            ' and, like any other exception, rolls back all of it, including the
+                            ' header margin update.
                             Using CurrentTrans As Object = CON.BeginTransaction
                                 Dim I, I1, k As Integer
                                 Dim oRsCol As DataTable
@@ -127,8 +126,7 @@ Partial Public Class frmMarginSetting
                                     If oRsCol.Rows.Count > 0 Then
                                         ' Minimum and starting Value are both 1, so Maximum is the
                                         ' row count plus 1. With 200 rows the bar runs from 1 to
-                                        ' 201 after 200 successful calls. A failed MarginUpdate
-                                        ' does not step the bar, so it ends short.
+                                        ' 201 after 200 successful calls.
                                         ProgBar.Maximum = oRsCol.Rows.Count + 1
                                         For I = 0 To oRsCol.Rows.Count - 1
                                             ' One MarginUpdate call per item row. Quotes in
@@ -146,6 +144,7 @@ Partial Public Class frmMarginSetting
                                             Catch ex As Exception
                                                 WriteToEventLog("MarginUpdate Procedure throws error" & ex.Message)
                                                 WriteToEventLog(strqrycolval)
+                                                Throw
                                             End Try
                                         Next I
                                     End If
@@ -187,6 +186,7 @@ Partial Public Class frmMarginSetting
                                                 Catch ex As Exception
                                                     WriteToEventLog("MarginRecalculate Procedure throws error" & ex.Message)
                                                     WriteToEventLog(strqrysplcol2val)
+                                                    Throw
                                                 End Try
                                             Next k
                                         End If
@@ -212,6 +212,14 @@ Partial Public Class frmMarginSetting
                                     End If
                                     CurrentTrans.Commit()
                                     MessageBox.Show("Colorant Margin update completed...", "Margin Settings", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                                Catch ex As Exception
+                                    If CurrentTrans IsNot Nothing Then CON.RollbackTransaction(CurrentTrans)
+                                    Me.Cursor = Cursors.Arrow
+                                    MsgBox("Update failed", MsgBoxStyle.Critical, "Colourant Margin Settings")
+                                    WriteToEventLog("Colourant Margin update " & ex.Message)
+                                    ModWndw.Close()
+                                Finally
+                                    ProgBar.Visible = False
                                     UltraLabel1.Visible = True
                                     UltraLabel2.Visible = True
                                     UltraLabel3.Visible = True
@@ -222,12 +230,6 @@ Partial Public Class frmMarginSetting
                                     lblfnd.Visible = True
                                     lblrep.Visible = True
                                     lblsplpaste.Visible = True
-                                Catch ex As Exception
-                                    If CurrentTrans IsNot Nothing Then CON.RollbackTransaction(CurrentTrans)
-                                    Me.Cursor = Cursors.Arrow
-                                    MsgBox("Update failed", MsgBoxStyle.Critical, "Colourant Margin Settings")
-                                    WriteToEventLog("Colourant Margin update " & ex.Message)
-                                    ModWndw.Close()
                                 End Try
                             End Using
                         Else

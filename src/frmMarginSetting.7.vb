@@ -118,6 +118,7 @@ Partial Public Class frmMarginSetting
                         Catch ex As Exception
                             WriteToEventLog("MarginUpdate Procedure throws error" & ex.Message)
                             WriteToEventLog("MarginUpdate '" & ItemCode & "','" & BatchCode & "','" & Qty & "','" & colCode & "'," & Grid.Rows(rowcount).Cells(ColName).Value & " ," & "0,0 ")
+                            Throw
                         End Try
                     Next
 
@@ -129,10 +130,11 @@ Partial Public Class frmMarginSetting
                     ' save.
                     Sqlstr = "test"
 
-                    ' The start time comes from the client clock, taken before saving; the end
-                    ' time comes from the server's getdate(). The row total is the number of
-                    ' hshRowCol entries.
-                    CON.ExecuteQry("insert into Med_Margin_log(MML_Start_Time ,MML_End_Time ,MML_Tot_Rows ,MML_EMP_ID ) values('" & logtime & "',getdate()," & hshRowCol.Count & "," & EmpID & " )", False, cmd, 0)
+                    ' The start time comes from the client clock, taken before saving, and is
+                    ' sent as ISO 8601 ("s"), which the server reads the same whatever its date
+                    ' format; the end time comes from the server's getdate(). The row total is
+                    ' the number of hshRowCol entries.
+                    CON.ExecuteQry("insert into Med_Margin_log(MML_Start_Time ,MML_End_Time ,MML_Tot_Rows ,MML_EMP_ID ) values('" & logtime.ToString("s") & "',getdate()," & hshRowCol.Count & "," & EmpID & " )", False, cmd, 0)
                     ProgBar.Visible = False
                     Dim cntMRP_lessSellprice As Integer = 0
                     Dim cntShades_SelPlessMrp As Integer = 0
@@ -165,6 +167,7 @@ Partial Public Class frmMarginSetting
                                 Catch ex As Exception
                                     WriteToEventLog("MarginRecalculate Procedure throws error" & ex.Message)
                                     WriteToEventLog(Sqlstr)
+                                    Throw
                                 End Try
                                 ProgBar.Value = ProgBar.Value + 1
                                 Application.DoEvents()
@@ -203,8 +206,8 @@ Partial Public Class frmMarginSetting
                         End If
                     End If
                 Catch ex As Exception
-                    ' Only errors outside the per-call Try blocks reach here; they undo every edit
-                    ' and the log row.
+                    ' Every error, a failed procedure call included, ends here and undoes every
+                    ' edit and the log row.
                     If Not cmd Is Nothing Then CON.RollbackTransaction(cmd)
                     MsgBox("Save Failed" & vbCrLf & ex.Message, MsgBoxStyle.Critical, "Margin Settings")
                     WriteToEventLog("Save Failed" & vbCrLf & ex.Message)
@@ -230,7 +233,11 @@ Partial Public Class frmMarginSetting
                 End Try
             End Using
         Catch ex As Exception
-
+            ' Reached when the transaction cannot start or roll back; the controls disabled at the
+            ' start are enabled again unless the Finally block above already did.
+            If btnUpdate.Enabled = False Then EnableDisableControls()
+            MsgBox("Save Failed" & vbCrLf & ex.Message, MsgBoxStyle.Critical, "Margin Settings")
+            WriteToEventLog("Save Failed" & vbCrLf & ex.Message)
         End Try
     End Sub
     ''' <summary>

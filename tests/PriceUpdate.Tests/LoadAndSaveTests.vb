@@ -118,7 +118,12 @@ Public Class LoadAndSaveTests
                        w.Controls.OfType(Of Button)().Single(Function(b) b.Text = "Next").PerformClick()
                    End Sub,
                    DialogResult.No)
+            ' A day-first client, with a Buddhist-era year, still logs the right start time.
+            Dim started As DateTime = Now.AddSeconds(-1)
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("th-TH")
             Press(frm, Keys.F6)
+            Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
+            Assert.InRange(CDate(CON.GetValueFromTbl("select MML_Start_Time from Med_Margin_log", True, Nothing, 30)), started, Now)
             Assert.Equal("2 cells has been modified." & vbCrLf & "Do you wish to save changes? ", Messages(0))
             Assert.Equal("Margin Setting : Selling Price > MRP", windowTitle)
             Assert.Equal({"ACME EMULSION PASTEL 1L"}, factoryNames.ToArray())
@@ -150,6 +155,36 @@ Public Class SaveTests
             Press(frm, Keys.F6)
             Assert.True(frm.grditems.Enabled AndAlso frm.btnUpdate.Enabled AndAlso frm.btnexit.Enabled)
             Assert.Equal(0, CON.GetValueFromTbl("select count(*) from Med_Margin_log", True, Nothing, 30))
+        Finally
+            frm.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AFailedSaveIsRolledBackAndReported()
+        Dim frm As frmMarginSetting = OpenScreen()
+        Try
+            ' A failing MarginUpdate call, then a failing MarginRecalculate call (60 lifts row 0's
+            ' price above its MRP), each undo the whole save.
+            Type(frm, "60")
+            CON.ExecuteQry("delete from sys_procedures where name = 'MarginUpdate'", True, Nothing, 30)
+            Answer(DialogResult.Yes)
+            Press(frm, Keys.F6)
+            Assert.StartsWith("Save Failed" & vbCrLf, Messages(1))
+            CON.ExecuteQry("insert into sys_procedures values ('MarginUpdate')", True, Nothing, 30)
+            CON.ExecuteQry("delete from sys_procedures where name = 'MarginRecalculate'", True, Nothing, 30)
+            Answer(DialogResult.Yes)
+            Press(frm, Keys.F6)
+            Assert.StartsWith("Save Failed" & vbCrLf, Messages(3))
+            Assert.Equal(0, CON.GetValueFromTbl("select count(*) from Med_Margin_log", True, Nothing, 30))
+            Assert.Equal(0, CON.GetValueFromTbl("select count(*) from med_margin_reset", True, Nothing, 30))
+            ' A transaction that cannot start is reported too, and the screen stays usable.
+            Using pending As SqlTransaction = CON.BeginTransaction()
+                Answer(DialogResult.Yes)
+                Press(frm, Keys.F6)
+            End Using
+            Assert.StartsWith("Save Failed" & vbCrLf, Messages(5))
+            Assert.True(frm.grditems.Enabled AndAlso frm.btnUpdate.Enabled)
         Finally
             frm.Dispose()
         End Try

@@ -81,6 +81,17 @@ Public Class ScreenJobsTests
             Assert.Equal(0D, CDec(CON.GetValueFromTbl("select mih_color_margin from med_item_hdr where mih_item_code = 1", True, Nothing, 30)))
             Assert.Equal(0, CON.GetValueFromTbl("select count(*) from med_item_hdr where mih_mrp > mih_max_rate", True, Nothing, 30))
             Assert.Equal(0, CON.GetValueFromTbl("select count(*) from med_shade_card where msc_mrp > msc_max_rate", True, Nothing, 30))
+            ' A failing MarginUpdate call rolls the whole update back and says so.
+            CON.ExecuteQry("delete from sys_procedures where name = 'MarginUpdate'", True, Nothing, 30)
+            Messages.Clear()
+            Answer(Sub(w As Form)
+                       w.Controls("txtnewMarPer").Text = "8"
+                       CType(w.Controls("btnapply"), Button).PerformClick()
+                   End Sub,
+                   DialogResult.Yes)
+            Press(frm, Keys.Control Or Keys.F1)
+            Assert.Equal({"Do you wish to update Colourant Margin %? ", "Update failed"}, Messages.ToArray())
+            Assert.Equal(0, CON.GetValueFromTbl("select count(*) from med_item_hdr where mih_color_margin = 8", True, Nothing, 30))
         Finally
             frm.Dispose()
         End Try
