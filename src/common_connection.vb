@@ -50,7 +50,11 @@ Module common_connection
         Try
             Dim conString As String
             If Trim(UCase(env)) = "VB.NET" Then
-                conString = "User ID=" + sql_username + "; Password=" + sql_password + ";Initial Catalog=" + DB_name + ";Data Source=" + sql_datasource_name + ""
+                If sql_type = "localdb" Then
+                    conString = "Data Source=(localdb)\alrevio;Integrated Security=SSPI;Initial Catalog=" & DB_name
+                Else
+                    conString = "User ID=" + sql_username + "; Password=" + sql_password + ";Initial Catalog=" + DB_name + ";Data Source=" + sql_datasource_name + ""
+                End If
             ElseIf Trim(UCase(env)) = "VB" Then
                 If sql_type = "localdb" Then
                     conString = "Provider=SQLNCLI11;Data Source=(localdb)\alrevio;Integrated Security=SSPI" & _
@@ -89,18 +93,21 @@ Module common_connection
                 regKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\" & ds, True)
                 If Not regKey Is Nothing Then
                     iniPath = regKey.GetValue("RPOS7PATH") & "\localdata.ini"
+                    regKey.Close()
                 End If
             ElseIf Trim(UCase(pname)) = "RPOS6" Or Trim(UCase(pname)) = "RPOS6.5" Then
                 Dim regKey As Microsoft.Win32.RegistryKey
                 regKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\" & ds, True)
                 If Not regKey Is Nothing Then
                     iniPath = regKey.GetValue("RPOSPATH") & "\localdata.ini"
+                    regKey.Close()
                 End If
             ElseIf Trim(UCase(pname)) = "NT" Then
                 Dim regKey As Microsoft.Win32.RegistryKey
                 regKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Evvevo", True)
                 If Not regKey Is Nothing Then
                     iniPath = regKey.GetValue("NTPATH") & "\localdata.ini"
+                    regKey.Close()
                 End If
             ElseIf Trim(UCase(pname)) = "DE" Or Trim(UCase(pname)) = "DE6" Then
                 Dim regKey As Microsoft.Win32.RegistryKey
@@ -108,6 +115,7 @@ Module common_connection
                 "\Evvevo", True)
                 If Not regKey Is Nothing Then
                     iniPath = regKey.GetValue("DEPATH") & "\localdata.ini"
+                    regKey.Close()
                 End If
             End If
         End If

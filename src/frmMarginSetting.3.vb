@@ -26,10 +26,10 @@ Partial Public Class frmMarginSetting
             If drBase.Rows.Count > 0 Then
                 With grditems
                     .DataSource = drBase
-                    .DisplayLayout.Bands(0).Override.CellAppearance.BackColor = Color.MintCream
                     ' Reset returns the layout to its defaults, so every setting below starts from
                     ' a known state on each reload.
                     .DisplayLayout.Reset()
+                    .DisplayLayout.Bands(0).Override.CellAppearance.BackColor = Color.MintCream
                     .DisplayLayout.CaptionVisible = DefaultableBoolean.False
                     .DisplayLayout.Bands(0).Override.WrapHeaderText = DefaultableBoolean.False
                     .DisplayLayout.Bands(0).ColHeaderLines = 2

@@ -33,6 +33,9 @@ Partial Public Class frmMarginSetting
                 If System.IO.File.Exists(Filepath & "\" & LayoutName) Then
                     Dim rdR As New System.IO.StreamReader(Filepath & "\" & LayoutName)
                     Dim StrLayout As String = rdR.ReadToEnd
+                    ' The reader is closed at once, so a failing statement below leaves no open
+                    ' handle on the file.
+                    rdR.Close()
                     ' The table keeps a single layout row: the old row is deleted first, so if the
                     ' insert fails no layout is left stored.
                     CON.ExecuteQry("delete from med_grid_layoutAP", True, Nothing, 30000)
@@ -40,9 +43,6 @@ Partial Public Class frmMarginSetting
                     ' literal.
                     Dim Str As String = "insert into med_grid_layoutAP(mgl_is_default,mgl_value) values(0,'" & StrLayout.Replace("'", "''") & "')"
                     CON.ExecuteQry(Str, True, Nothing, 30000)
-                    ' The reader must be closed before the delete below, or the open handle blocks
-                    ' the deletion.
-                    rdR.Close()
                 End If
                 System.IO.File.Delete(Filepath & "\" & LayoutName)
             End If

@@ -79,23 +79,27 @@ Module modApplicationPropertyInit_dotNet
             regKey = Registry.CurrentUser.OpenSubKey("Software\" & ds, True)
             If Not regKey Is Nothing Then
                 iniPath = regKey.GetValue("RPOS7PATH") & "\auth.cfg"
+                regKey.Close()
             End If
 
         ElseIf pname = "RPOS6" Then
             regKey = Registry.CurrentUser.OpenSubKey("Software\" & ds, True)
             If Not regKey Is Nothing Then
                 iniPath = regKey.GetValue("RPOSPATH") & "\auth.cfg"
+                regKey.Close()
             End If
         ElseIf pname = "NT" Then
             regKey = Registry.CurrentUser.OpenSubKey("Software\" & ds, True)
             If Not regKey Is Nothing Then
                 iniPath = regKey.GetValue("NTPATH") & "\auth.cfg"
+                regKey.Close()
             End If
 
         ElseIf pname = "DE" Then
             regKey = Registry.CurrentUser.OpenSubKey("Software\" & ds, True)
             If Not regKey Is Nothing Then
                 iniPath = regKey.GetValue("DEPATH") & "\auth.cfg"
+                regKey.Close()
             End If
         End If
         If System.IO.File.Exists(iniPath) Then

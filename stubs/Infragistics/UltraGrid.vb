@@ -417,7 +417,7 @@ Namespace Infragistics.Win.UltraWinGrid
             e.Value = FormatValue(r.GetValue(c))
         End Sub
 
-        ''' <summary>Paints row and cell appearances: back and fore colours (cell over row) and bold.</summary>
+        ''' <summary>Paints the band's cell, row and cell appearances: back and fore colours (cell over row over band) and bold.</summary>
         Private Sub View_CellFormatting(ByVal sender As Object, ByVal e As DataGridViewCellFormattingEventArgs)
             If e.RowIndex <= 0 OrElse e.ColumnIndex < 0 Then Return
             Dim r As UltraGridRow = RowAt(e.RowIndex)
@@ -428,8 +428,9 @@ Namespace Infragistics.Win.UltraWinGrid
             If mcol Is Nothing Then Return
             Dim cell As UltraGridCell = If(cells Is Nothing, Nothing, cells.IfCreated(mcol.Index))
             Dim ca As Appearance = If(cell Is Nothing, Nothing, cell.AppearanceIfCreated)
-            Dim back As Color = Color.Empty, fore As Color = Color.Empty
-            If ra IsNot Nothing Then back = ra.BackColor : fore = ra.ForeColor
+            Dim back As Color = m_layout.Bands(0).Override.CellAppearance.BackColor, fore As Color = Color.Empty
+            If ra IsNot Nothing Then fore = ra.ForeColor
+            If ra IsNot Nothing AndAlso Not ra.BackColor.IsEmpty Then back = ra.BackColor
             If ca IsNot Nothing Then
                 If Not ca.BackColor.IsEmpty Then back = ca.BackColor
                 If Not ca.ForeColor.IsEmpty Then fore = ca.ForeColor
