@@ -120,9 +120,10 @@ Public Class LoadAndSaveTests
                    DialogResult.No)
             ' A day-first client, with a Buddhist-era year, still logs the right start time.
             Dim started As DateTime = Now.AddSeconds(-1)
+            Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
             Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("th-TH")
             Press(frm, Keys.F6)
-            Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
+            Threading.Thread.CurrentThread.CurrentCulture = culture
             Assert.InRange(CDate(CON.GetValueFromTbl("select MML_Start_Time from Med_Margin_log", True, Nothing, 30)), started, Now)
             Assert.Equal("2 cells has been modified." & vbCrLf & "Do you wish to save changes? ", Messages(0))
             Assert.Equal("Margin Setting : Selling Price > MRP", windowTitle)
