@@ -68,7 +68,7 @@ Partial Public Class frmMarginSetting
             ' The flag is set before the Activated handler is called, so that handler already sees
             ' the form as loaded.
             formloaded = True
-            Call frmPriceUpdate_Activated(sender, e)
+            Call frmMarginSetting_Activated(sender, e)
         Catch ex As Exception
             MsgBox("Loading failed" & vbCrLf & ex.Message, MsgBoxStyle.Critical, "Margin Settings")
             WriteToEventLog("Loading failed" & ex.Message)

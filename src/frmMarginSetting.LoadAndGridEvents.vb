@@ -179,7 +179,7 @@ Partial Public Class frmMarginSetting
             WriteToEventLog(ex.Message)
         End Try
     End Sub
-    Private Sub frmPriceUpdate_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles Me.KeyPress
+    Private Sub frmMarginSetting_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles Me.KeyPress
         Try
             ' Double quote, single quote and pipe are swallowed by replacing them with Chr(0).
             If e.KeyChar = Chr(34) Or e.KeyChar = Chr(39) Or e.KeyChar = Chr(124) Then
@@ -191,7 +191,7 @@ Partial Public Class frmMarginSetting
         End Try
     End Sub
 
-    Private Sub frmPriceUpdate_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
+    Private Sub frmMarginSetting_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
         Try
             ' Resizes raised before the form finishes loading are ignored, because the layout code
             ' below assumes the controls are ready.

@@ -12,7 +12,7 @@ Partial Public Class frmMarginSetting
     ''' run only once. Until formloaded is set, the flag stays False and a later activation tries
     ''' again.
     ''' </summary>
-    Private Sub frmPriceUpdate_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Activated
+    Private Sub frmMarginSetting_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Activated
         Static blnactive As Boolean
         Dim ex As Exception
         If formloaded = False Then Exit Sub
@@ -77,7 +77,7 @@ Partial Public Class frmMarginSetting
                 lblloadmsg.Visible = False
                 UltraPanel1.Visible = True
                 ' Resize is called again because the panel only becomes visible here.
-                frmPriceUpdate_Resize(sender, e)
+                frmMarginSetting_Resize(sender, e)
             Catch ex
                 MsgBox(ex.Message, MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, "Margin Settings")
                 WriteToEventLog(ex.Message & ". Load Data")
