@@ -20,9 +20,9 @@ Module ErrorHandler
 
             If (isError) Then
                 If (System.IO.File.Exists(System.Windows.Forms.Application.StartupPath + "\showAlert.exe")) Then
-                    Msg = Chr(34) + Replace(Msg, Chr(34), "'") + Chr(34)
-                    logFileName = Chr(34) + logFileName + Chr(34)
-                    Shell(Chr(34) + System.Windows.Forms.Application.StartupPath + "\showAlert.exe" + Chr(34) + " " + Msg + " " + logFileName + " 1 1")
+                    Msg = ControlChars.Quote + Replace(Msg, ControlChars.Quote, "'") + ControlChars.Quote
+                    logFileName = ControlChars.Quote + logFileName + ControlChars.Quote
+                    Shell(ControlChars.Quote + System.Windows.Forms.Application.StartupPath + "\showAlert.exe" + ControlChars.Quote + " " + Msg + " " + logFileName + " 1 1")
                 End If
             End If
         Catch ex As Exception

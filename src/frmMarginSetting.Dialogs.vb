@@ -331,14 +331,14 @@ Partial Public Class frmMarginSetting
 
     ''' <summary>
     ''' Allows digits, backspace, one '.' and one '-'. Any other typed key is cancelled by replacing
-    ''' it with Chr(0). Only typed keys pass through here.
+    ''' it with a null character. Only typed keys pass through here.
     ''' </summary>
     Public Sub txtbox_keypress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs)
         Dim txtBox As TextBox = sender
-        If IsNumeric(e.KeyChar) Or e.KeyChar = Chr(8) Or (e.KeyChar = "."c And Not txtBox.Text.Contains(".")) Then
-        ElseIf IsNumeric(e.KeyChar) Or e.KeyChar = Chr(8) Or (e.KeyChar = "-"c And Not txtBox.Text.Contains("-")) Then
+        If IsNumeric(e.KeyChar) Or e.KeyChar = ControlChars.Back Or (e.KeyChar = "."c And Not txtBox.Text.Contains(".")) Then
+        ElseIf IsNumeric(e.KeyChar) Or e.KeyChar = ControlChars.Back Or (e.KeyChar = "-"c And Not txtBox.Text.Contains("-")) Then
         Else
-            e.KeyChar = Chr(0)
+            e.KeyChar = ControlChars.NullChar
         End If
     End Sub
 

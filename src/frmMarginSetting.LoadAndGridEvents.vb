@@ -181,9 +181,10 @@ Partial Public Class frmMarginSetting
     End Sub
     Private Sub frmMarginSetting_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles Me.KeyPress
         Try
-            ' Double quote, single quote and pipe are swallowed by replacing them with Chr(0).
-            If e.KeyChar = Chr(34) Or e.KeyChar = Chr(39) Or e.KeyChar = Chr(124) Then
-                e.KeyChar = Chr(0)
+            ' Double quote, single quote and pipe are swallowed by replacing them with a null
+            ' character.
+            If e.KeyChar = ControlChars.Quote Or e.KeyChar = Chr(39) Or e.KeyChar = Chr(124) Then
+                e.KeyChar = ControlChars.NullChar
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, "Margin Settings")
