@@ -12,7 +12,6 @@ Partial Public Class frmMarginSetting
             Dim BatchCode As String
             Dim Sqlstr As String = ""
             Dim colidx As Integer
-            Dim colCode As String
             Dim ModifiedRowcount As Integer
             Dim rowcount As Integer
             Dim logtime As DateTime
@@ -87,8 +86,6 @@ Partial Public Class frmMarginSetting
             Using cmd As Object = CON.BeginTransaction()
                 Try
                     Dim HshValue As Object
-                    Dim Grid As UltraGrid
-                    Grid = grditems
                     ColName = ""
                     ' The cells actually saved are the entries of hshRowCol, not the
                     ' colour-counted cells above; that count only sizes the progress bar.
@@ -103,26 +100,23 @@ Partial Public Class frmMarginSetting
                         Dim arString() As String = S.Split(CharArry)
                         rowcount = arString(0)
                         colidx = arString(1)
-                        ColName = Grid.DisplayLayout.Bands(0).Columns(colidx).ToString
-                        ItemCode = Grid.Rows(rowcount).Cells(0).Value.ToString
-                        BatchCode = Grid.Rows(rowcount).Cells(1).Value.ToString
-                        Qty = Grid.Rows(rowcount).Cells(2).Value.ToString
-                        colCode = "" & ColName & ""
+                        ColName = grditems.DisplayLayout.Bands(0).Columns(colidx).ToString
+                        ItemCode = grditems.Rows(rowcount).Cells(0).Value.ToString
+                        BatchCode = grditems.Rows(rowcount).Cells(1).Value.ToString
+                        Qty = grditems.Rows(rowcount).Cells(2).Value.ToString
 
 
                         Try
                             ' The new margin is formatted with InvariantCulture so the decimal
                             ' separator is always a point, whatever the locale. For example, 12,5
                             ' is sent as 12.5.
-                            CON.ExecuteQry("MarginUpdate '" & Replace(ItemCode, "'", "''") & "','" & Replace(BatchCode, "'", "''") & "','" & Replace(Qty, "'", "''") & "','" & Replace(colCode, "'", "''") & "'," & Convert.ToDecimal(Grid.Rows(rowcount).Cells(ColName).Value).ToString(System.Globalization.CultureInfo.InvariantCulture) & " ," & "0,0 ", False, cmd, 0)
+                            CON.ExecuteQry("MarginUpdate '" & Replace(ItemCode, "'", "''") & "','" & Replace(BatchCode, "'", "''") & "','" & Replace(Qty, "'", "''") & "','" & Replace(ColName, "'", "''") & "'," & Convert.ToDecimal(grditems.Rows(rowcount).Cells(ColName).Value).ToString(System.Globalization.CultureInfo.InvariantCulture) & " ," & "0,0 ", False, cmd, 0)
                         Catch ex As Exception
                             WriteToEventLog("MarginUpdate Procedure throws error" & ex.Message)
-                            WriteToEventLog("MarginUpdate '" & ItemCode & "','" & BatchCode & "','" & Qty & "','" & colCode & "'," & Grid.Rows(rowcount).Cells(ColName).Value & " ," & "0,0 ")
+                            WriteToEventLog("MarginUpdate '" & ItemCode & "','" & BatchCode & "','" & Qty & "','" & ColName & "'," & grditems.Rows(rowcount).Cells(ColName).Value & " ," & "0,0 ")
                             Throw
                         End Try
                     Next
-
-                    Grid = Nothing
 
                     WriteToEventLog("MarginUpdate completed... ")
                     ' Any non-empty value makes the exit prompt after commit appear. Later
@@ -174,9 +168,9 @@ Partial Public Class frmMarginSetting
                             Next
                         End If
 
-                        ' Reset rows with item code 1 are shade rows, matching the split at
-                        ' 175-176. They take the base margin from the shade card with the same
-                        ' search name.
+                        ' Reset rows with item code 1 are shade rows, matching the DTShade and
+                        ' DTFactory split below. They take the base margin from the shade card
+                        ' with the same search name.
                         CON.ExecuteQry("update mmr set mmr.mmr_base_margin = msc_base_margin from med_shade_card inner join med_margin_reset mmr on mmr.mmr_item_name = msc_search_item_name where mmr.mmr_item_code = 1 and msc_mrp > msc_max_rate ", False, cmd, 0)
 
                         ProgBar.Visible = False

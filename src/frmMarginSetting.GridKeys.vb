@@ -343,12 +343,10 @@ Partial Public Class frmMarginSetting
                 FindStr = ""
                 Repstr = ""
                 ModWndw.ShowDialog()
-                Dim strExp As String
                 ReplaceVal = Val(Repstr)
                 ' Both inputs go through Val, so the prefix compared is the number's own text. For
                 ' example, "12.0" is searched as "12".
                 FindVal = Val(FindStr)
-                strExp = ""
                 If FindStr <> "" And Repstr <> "" Then
                     ' When the find and replace values are equal, nothing would change, so the
                     ' handler returns.
@@ -453,9 +451,7 @@ Partial Public Class frmMarginSetting
                 End If
                 Repstr = ""
                 ModWndw.ShowDialog()
-                Dim strExp As String
                 ReplaceVal = Val(Repstr)
-                strExp = ""
                 If Repstr <> "" Then
                     EnableDisableControls()
                     grditems.BeginUpdate()

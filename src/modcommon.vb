@@ -69,7 +69,7 @@ Module modcommon
                 Dim logfilesize As Double ' File size is got into megabytes. 1 block = 1024 kb. 1024 * 1024 = 1 MB.
                 ' "MMM" gives the month abbreviation of the current culture, so archive names
                 ' differ between locales.
-                Dim filCopyName As String = CDate(Now).ToString("dd-MMM-yyyy")
+                Dim filCopyName As String = Now.ToString("dd-MMM-yyyy")
                 ' Size in MB rounded to two places, e.g. 1,572,864 bytes gives 1.5. Because of the
                 ' rounding, a file is copied from about 1,043,334 bytes, which already rounds to
                 ' 1.00.
