@@ -1,7 +1,7 @@
 Imports Infragistics.Win
 Imports Infragistics.Win.UltraWinGrid
 
-''' <summary>J2: editing a margin marks it, setting it back unmarks it.</summary>
+''' <summary>Editing a margin marks it, setting it back unmarks it.</summary>
 Public Class EditTests
 
     <Fact>

@@ -1,6 +1,6 @@
 Imports Infragistics.Win.UltraWinGrid
 
-''' <summary>J3 copy and paste, J4 undo, J5 find a column, J6 find and replace.</summary>
+''' <summary>Copy and paste, undo, find a column, find and replace.</summary>
 Public Class GridJobsTests
 
     <Fact>

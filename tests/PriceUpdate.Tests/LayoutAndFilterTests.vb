@@ -1,6 +1,6 @@
 Imports Infragistics.Win.UltraWinGrid
 
-''' <summary>J15 grid layout, J16 filter row and column chooser, with J7 replace all on a filter.</summary>
+''' <summary>Grid layout, filter row and column chooser, with replace all on a filter.</summary>
 Public Class LayoutAndFilterTests
 
     <Fact>

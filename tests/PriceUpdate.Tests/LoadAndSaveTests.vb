@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports Infragistics.Win
 Imports Infragistics.Win.UltraWinGrid
 
-''' <summary>J1 start and load, J10 save, and the gateway they run through.</summary>
+''' <summary>Start and load, save, and the gateway they run through.</summary>
 Public Class LoadAndSaveTests
 
     <Fact>
@@ -141,7 +141,7 @@ Public Class LoadAndSaveTests
     End Sub
 End Class
 
-''' <summary>J10's ways out before saving, and its MRP window.</summary>
+''' <summary>The save's ways out before saving, and its MRP window.</summary>
 Public Class SaveTests
 
     <Fact>

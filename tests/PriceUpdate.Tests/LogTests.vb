@@ -1,6 +1,6 @@
 Imports System.IO
 
-''' <summary>J17: the event log beside the program, archived at 1 MB, and the error log.</summary>
+''' <summary>The event log beside the program, archived at 1 MB, and the error log.</summary>
 Public Class LogTests
 
     <Fact>

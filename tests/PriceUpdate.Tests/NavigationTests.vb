@@ -1,6 +1,6 @@
 Imports Infragistics.Win.UltraWinGrid
 
-''' <summary>J8 next / previous filled cell and J9 Enter / Tab.</summary>
+''' <summary>Next / previous filled cell and Enter / Tab.</summary>
 Public Class NavigationTests
 
     <Fact>

@@ -1,6 +1,6 @@
 Imports Infragistics.Win.UltraWinGrid
 
-''' <summary>J11 refresh, J12 show modified, J13 exit, J14 colourant margin.</summary>
+''' <summary>Refresh, show modified, exit, colourant margin.</summary>
 Public Class ScreenJobsTests
 
     <Fact>
