@@ -141,6 +141,7 @@ Namespace Infragistics.Win.UltraWinGrid
                 If value Is ActiveRow AndAlso m_activeCell Is Nothing Then Return
                 If m_editCell IsNot Nothing AndAlso Not CommitEdit() Then CancelEdit()
                 Dim old As UltraGridRow = ActiveRow
+                If m_activeCell IsNot Nothing Then InvalidateCell(m_activeCell)
                 m_activeCell = Nothing
                 m_activeRow = value
                 SyncCurrentCell()
@@ -417,7 +418,7 @@ Namespace Infragistics.Win.UltraWinGrid
             e.Value = FormatValue(r.GetValue(c))
         End Sub
 
-        ''' <summary>Paints the band's cell, row and cell appearances: back and fore colours (cell over row over band) and bold.</summary>
+        ''' <summary>Paints the band's cell, row and cell appearances: back and fore colours (active cell over cell over row over band) and bold.</summary>
         Private Sub View_CellFormatting(ByVal sender As Object, ByVal e As DataGridViewCellFormattingEventArgs)
             If e.RowIndex <= 0 OrElse e.ColumnIndex < 0 Then Return
             Dim r As UltraGridRow = RowAt(e.RowIndex)
@@ -437,6 +438,12 @@ Namespace Infragistics.Win.UltraWinGrid
             End If
             If Not back.IsEmpty Then e.CellStyle.BackColor = back
             If Not fore.IsEmpty Then e.CellStyle.ForeColor = fore : e.CellStyle.SelectionForeColor = fore
+            If m_activeCell IsNot Nothing AndAlso m_activeCell.Row Is r AndAlso m_activeCell.Column Is mcol Then
+                ' The active cell: the grid override's ActiveCellAppearance over its cell and row (selection colours stay).
+                Dim aa As Appearance = m_layout.Override.ActiveCellAppearance
+                If Not aa.BackColor.IsEmpty Then e.CellStyle.BackColor = aa.BackColor
+                If Not aa.ForeColor.IsEmpty Then e.CellStyle.ForeColor = aa.ForeColor
+            End If
             Dim fd As FontData = Nothing
             If ca IsNot Nothing AndAlso ca.HasFontData Then fd = ca.FontData
             If fd Is Nothing AndAlso ra IsNot Nothing AndAlso ra.HasFontData Then fd = ra.FontData
@@ -459,8 +466,9 @@ Namespace Infragistics.Win.UltraWinGrid
                 CancelEdit()
             End If
             Dim oldRow As UltraGridRow = ActiveRow
+            If m_activeCell IsNot Nothing Then InvalidateCell(m_activeCell)
             m_activeCell = cell
-            If cell IsNot Nothing Then m_activeRow = cell.Row
+            If cell IsNot Nothing Then m_activeRow = cell.Row : InvalidateCell(cell)
             m_anchor = cell
             SyncCurrentCell()
             RaiseEvent AfterCellActivate(Me, EventArgs.Empty)
