@@ -438,7 +438,7 @@ Namespace Infragistics.Win.UltraWinGrid
             End If
             If Not back.IsEmpty Then e.CellStyle.BackColor = back
             If Not fore.IsEmpty Then e.CellStyle.ForeColor = fore : e.CellStyle.SelectionForeColor = fore
-            If m_activeCell IsNot Nothing AndAlso m_activeCell.Row Is r AndAlso m_activeCell.Column Is mcol Then
+            If cell IsNot Nothing AndAlso cell Is m_activeCell Then
                 ' The active cell: the grid override's ActiveCellAppearance over its cell and row (selection colours stay).
                 Dim aa As Appearance = m_layout.Override.ActiveCellAppearance
                 If Not aa.BackColor.IsEmpty Then e.CellStyle.BackColor = aa.BackColor
